@@ -29,6 +29,44 @@ Imports System.Windows.Forms
 Public Class SVWinMonitor
     Inherits System.ServiceProcess.ServiceBase
     Private Shared _WTS_CURRENT_SERVER_HANDLE As IntPtr = IntPtr.Zero
+    ' Win32 calls and structures that CreateProcess uses to start a program in the console session.
+    Private Declare Function WTSGetActiveConsoleSessionId Lib "kernel32.dll" () As Int32
+    Private Declare Function WTSQueryUserToken Lib "wtsapi32.dll" (ByVal SessionId As Int32, ByRef phToken As IntPtr) As Boolean
+    Private Declare Function DuplicateTokenEx Lib "advapi32.dll" (ByVal hExistingToken As IntPtr, ByVal dwDesiredAccess As Int32, ByRef lpTokenAttributes As SECURITY_ATTRIBUTES, ByVal ImpersonationLevel As Int32, ByVal TokenType As Int32, ByRef phNewToken As IntPtr) As Boolean
+    Private Declare Function CreateEnvironmentBlock Lib "userenv.dll" (ByRef lpEnvironment As IntPtr, ByVal hToken As IntPtr, ByVal bInherit As Boolean) As Boolean
+    Private Declare Function CreateProcessAsUserA Lib "advapi32.dll" (ByVal hToken As IntPtr, ByVal lpApplicationName As String, ByVal lpCommandLine As String, ByRef lpProcessAttributes As SECURITY_ATTRIBUTES, ByRef lpThreadAttributes As SECURITY_ATTRIBUTES, ByVal bInheritHandles As Boolean, ByVal dwCreationFlags As Int32, ByVal lpEnvironment As IntPtr, ByVal lpCurrentDirectory As String, ByRef lpStartupInfo As STARTUPINFO, ByRef lpProcessInformation As PROCESS_INFORMATION) As Boolean
+    Private Declare Function CloseHandle Lib "kernel32.dll" (ByVal hObject As IntPtr) As Boolean
+    Private Structure PROCESS_INFORMATION
+        Public hProcess As IntPtr
+        Public hThread As IntPtr
+        Public dwProcessId As Int32
+        Public dwThreadId As Int32
+    End Structure
+    Private Structure SECURITY_ATTRIBUTES
+        Public Length As Int32
+        Public lpSecurityDescriptor As IntPtr
+        Public bInheritHandle As Boolean
+    End Structure
+    Private Structure STARTUPINFO
+        Public cb As Int32
+        Public lpReserved As String
+        Public lpDesktop As String
+        Public lpTitle As String
+        Public dwX As Int32
+        Public dwY As Int32
+        Public dwXSize As Int32
+        Public dwYSize As Int32
+        Public dwXCountChars As Int32
+        Public dwYCountChars As Int32
+        Public dwFillAttribute As Int32
+        Public dwFlags As Int32
+        Public wShowWindow As Short
+        Public cbReserved2 As Short
+        Public lpReserved2 As IntPtr
+        Public hStdInput As IntPtr
+        Public hStdOutput As IntPtr
+        Public hStdError As IntPtr
+    End Structure
     ''' <summary>
     ''' Intervals used: login 5 s (2.5 s while nobody is signed in), user schedule 15 s, liveness 30
     ''' s for the first tick and then 2 s, trial check 2 s and then 10 s while expired, shutdown
@@ -136,6 +174,7 @@ Public Class SVWinMonitor
     ''' </summary>
     Public Sub SystemOpen()
         Try
+            modFunction.EventLog1 = Me.EventLog1
             ' CommonApplicationData is the machine-wide data folder shared by all users, so the
             ' service and the companion monitor find the same database file.
             __sProgramData = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\MGP"
@@ -725,7 +764,7 @@ ExitWorkUserID:
 
     ''' <summary>
     ''' Runs Win32Shutdown on each Win32_OperatingSystem instance with the action chosen by
-    ''' ShutdownType. Any value other than CloseWindows or ReStartWindows means logoff. A non-zero
+    ''' ShutdownType. Any value other than Off or Restart means logoff. A non-zero
     ''' result falls back to the shutdown command in a hidden cmd.exe in the user's session.
     ''' </summary>
     Private Sub WinShutDownNow()
@@ -739,11 +778,11 @@ ExitWorkUserID:
             "{impersonationLevel=impersonate,(Debug,Shutdown)}")
             For Each objProcess In objWMI.InstancesOf("Win32_OperatingSystem")
                 Select Case __DB_SelSetting.ShutdownType
-                    Case ShutDownType.CloseWindows
+                    Case enuShutdownType.Off
                         ' Win32Shutdown flags add up: 12 is power off (8) plus force (4), 6 is
                         ' reboot (2) plus force (4), and 0 is a plain logoff.
                         Returns = objProcess.Win32Shutdown(12, 0)
-                    Case ShutDownType.ReStartWindows
+                    Case enuShutdownType.Restart
                         Returns = objProcess.Win32Shutdown(6, 0)
                     Case Else
                         Returns = objProcess.Win32Shutdown(0, 0)
@@ -751,11 +790,11 @@ ExitWorkUserID:
 
                 If Not (Returns = 0) Then
                     Select Case __DB_SelSetting.ShutdownType
-                        Case ShutDownType.CloseWindows
+                        Case enuShutdownType.Off
                             ' -f forces running applications closed and -t 0 removes the delay,
                             ' matching the forced WMI flags above.
                             WinShutdown = "/c shutdown -s -f -t 0"
-                        Case ShutDownType.ReStartWindows
+                        Case enuShutdownType.Restart
                             WinShutdown = "/c shutdown -r -f -t 0"
                         Case Else
                             WinShutdown = "/c shutdown -l -f -t 0"

@@ -36,6 +36,66 @@ Module modDIM
         Register = 1
     End Enum
 
+    ' Records filled by the loaders in modFunction, one field per selected column.
+    Structure stuUsers
+        Dim UserNo As Short
+        Dim UserName As String
+        Dim PassWord As String
+        Dim UseType As Short
+        Dim AccountType As Short
+        Dim ScheduleNo As Short
+        Dim ScheduleName As String
+        Dim ErrCount As Short
+        Dim UseOfTime As Integer
+        Dim LastUseDate As String
+        Dim AccountUseDate As String
+        Dim CreateTime As String
+    End Structure
+    Structure stuSchedules
+        Dim No As Short
+        Dim Name As String
+        Dim CreateTime As String
+    End Structure
+    Structure stuScheduleControl
+        Dim mUserId As Short
+        Dim mIsLogInFormShow As Short
+        Dim mIsSystemSleeping As Short
+        Dim mSystemMode As Short
+    End Structure
+    Structure stuScheduleDefine
+        Dim iScheduleNo As Short
+        Dim sSheduleName As String
+        Dim iWeekDay As Short
+        Dim iIsWork As Short
+        Dim iWorkHour As Short
+        Dim iUseTime As Integer
+        Dim iUseInterNet As Short
+        ' One flag per hour, 0 to 23.
+        Dim iHour() As Short
+    End Structure
+    Structure stuSetting
+        Dim sGroupName As String
+        Dim sName As String
+        Dim sValue As String
+    End Structure
+    Structure stuSelSysSetting
+        Dim SystemName As String
+        Dim MaxUser As Short
+        Dim MaxSchedule As Short
+        Dim IsTimeTamperCheck As Short
+        Dim CutScreenTime As Short
+        Dim IsUpdateSystemTime As Short
+        Dim ShutdownType As Short
+        Dim ShowMsgTime As Integer
+        Dim AutoWishdom As Short
+        Dim RegisterType As Short
+        Dim IsTrialOverDay As Short
+    End Structure
+    ' Nothing reads a member; VB needs one for a structure.
+    Structure stuKeyboard
+        Dim KeyCode As Integer
+    End Structure
+
     ''' <summary>
     ''' Single helper shared by every query and update in modFunction; when a query fails the
     ''' loaders copy its error text into __DB_Error, except fnGetScheduleDefine, which sends it to

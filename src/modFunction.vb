@@ -8,7 +8,7 @@
 Imports System.Management
 Module modFunction
     ''' <summary>
-    ''' Event log target for Addlog; it is declared without New here, so until it is assigned every
+    ''' Event log target for Addlog; SystemOpen hands it the service's EventLog1, and until then every
     ''' Addlog write fails and is silently discarded.
     ''' </summary>
     Friend WithEvents EventLog1 As System.Diagnostics.EventLog
