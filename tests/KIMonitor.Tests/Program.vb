@@ -5,6 +5,9 @@ Module Program
 
     Function Main() As Integer
         Run("settings load", AddressOf SettingsTests.SettingsLoad)
+        Run("users, control and schedule loaders", AddressOf LoaderTests.Loaders)
+        Run("control row written", AddressOf LoaderTests.ControlRowWritten)
+        Run("image compare", AddressOf ImageTests.ImageCompare)
         Console.WriteLine(_iPassed & " passed, " & _iFailed & " failed")
         Return If(_iFailed = 0, 0, 1)
     End Function
@@ -25,13 +28,14 @@ Module Program
     End Sub
 
     ''' <summary>
-    ''' Makes a fresh SQLite file, connects KIMonitor's shared __SQLite to it and runs sSQL there.
+    ''' Makes a fresh SQLite file from the shipped schema, connects KIMonitor's shared __SQLite to it
+    ''' and runs sSQL there.
     ''' </summary>
     Function OpenDatabase(ByVal sSQL As String) As String
         Dim sFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "KIMonitorTest" & Guid.NewGuid().ToString("N") & ".db3")
         IO.File.WriteAllBytes(sFile, New Byte() {})
         Check(__SQLite.DBConnect(sFile, ""), "connect: " & __SQLite.GetErrMsg())
-        Exec(sSQL)
+        Exec(IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MGPMonitor.sql")) & sSQL)
         Return sFile
     End Function
 

@@ -1,7 +1,6 @@
 Module SettingsTests
     Sub SettingsLoad()
-        OpenDatabase("CREATE TABLE WMSystemSetting (mNo INTEGER, cGroupName TEXT, cSettingName TEXT, cSettingValue TEXT);" &
-                     "INSERT INTO WMSystemSetting VALUES (1,'System','SystemName','Home'),(2,'System','CutScreenTime','20'),(3,'System','ShowMsgTime','5')")
+        OpenDatabase("INSERT INTO WMSystemSetting VALUES (1,'System','SystemName','Home'),(2,'System','CutScreenTime','20'),(3,'System','ShowMsgTime','5')")
         Check(fnGetSystemSetting(), "settings load: " & __DB_Error)
         Check(__DB_SelSetting.SystemName = "Home" And __DB_SelSetting.ShowMsgTime = 5, "values read by name")
         Check(__DB_SelSetting.CutScreenTime = 15, "CutScreenTime 20 clamped to 15")
