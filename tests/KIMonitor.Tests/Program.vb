@@ -8,6 +8,7 @@ Module Program
         Run("users, control and schedule loaders", AddressOf LoaderTests.Loaders)
         Run("control row written", AddressOf LoaderTests.ControlRowWritten)
         Run("image compare", AddressOf ImageTests.ImageCompare)
+        Run("login watch", AddressOf ServiceTests.LoginWatch)
         Console.WriteLine(_iPassed & " passed, " & _iFailed & " failed")
         Return If(_iFailed = 0, 0, 1)
     End Function
