@@ -4,11 +4,18 @@ Module Program
     Private _iFailed As Integer
 
     Function Main() As Integer
+        IO.File.Delete(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "KIShowMsg.log"))
         Run("settings load", AddressOf SettingsTests.SettingsLoad)
         Run("users, control and schedule loaders", AddressOf LoaderTests.Loaders)
         Run("control row written", AddressOf LoaderTests.ControlRowWritten)
         Run("image compare", AddressOf ImageTests.ImageCompare)
+        Run("service start and stop", AddressOf ServiceTests.StartStop)
         Run("login watch", AddressOf ServiceTests.LoginWatch)
+        Run("trial check", AddressOf ServiceTests.TrialCheck)
+        Run("schedule enforcement", AddressOf ServiceTests.ScheduleEnforcement)
+        Run("liveness watch", AddressOf ServiceTests.LivenessWatch)
+        Run("system commands cannot run here", AddressOf ServiceTests.SystemCommands)
+        Run("soft key", AddressOf SoftKeyTests.SoftKey)
         Console.WriteLine(_iPassed & " passed, " & _iFailed & " failed")
         Return If(_iFailed = 0, 0, 1)
     End Function
