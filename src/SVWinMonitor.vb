@@ -228,6 +228,7 @@ Public Class SVWinMonitor
         Dim sa As New SECURITY_ATTRIBUTES
         Dim success As Boolean
         Const GENERIC_ALL_ACCESS = &H10000000
+        Const CREATE_UNICODE_ENVIRONMENT = &H400
         Try
             sa.Length = Marshal.SizeOf(sa)
             ' The same attributes are passed to DuplicateTokenEx and as the process and thread
@@ -283,8 +284,8 @@ Public Class SVWinMonitor
                                         sa, _
                                         sa, _
                                         False, _
-                                        0, _
-                                        IntPtr.Zero, _
+                                        CREATE_UNICODE_ENVIRONMENT, _
+                                        hUserTokenEnv, _
                                         path, _
                                         si, _
                                         procInfo)
@@ -295,8 +296,8 @@ Public Class SVWinMonitor
                                         sa, _
                                         sa, _
                                         False, _
-                                        0, _
-                                        IntPtr.Zero, _
+                                        CREATE_UNICODE_ENVIRONMENT, _
+                                        hUserTokenEnv, _
                                         path, _
                                         si, _
                                         procInfo)
@@ -402,6 +403,7 @@ Public Class SVWinMonitor
                                         GoTo DBFail
                                     Else
                                         Me.EventLog1.WriteEntry("Err_SystemOpen:" & __DB_Error, EventLogEntryType.Error)
+                                        _timerCheckWindowsLogIn.Enabled = True
                                         Exit Sub
                                     End If
                                 End If
@@ -410,6 +412,7 @@ Public Class SVWinMonitor
                                 iStartInstance += 1
                                 If iStartInstance >= 10 Then
                                     Me.EventLog1.WriteEntry("Err_SystemOpen:DB File Not Found(" & __sDBFile & ")", EventLogEntryType.Error)
+                                    _timerCheckWindowsLogIn.Enabled = True
                                     Exit Sub
                                 Else
                                     Thread.Sleep(500 * iStartInstance)
@@ -426,9 +429,10 @@ DBFail:
                     End If
                     ' Later handlers read ShowMsgTime, ShutdownType, RegisterType and
                     ' IsTrialOverDay from __DB_SelSetting, so setup stops if the settings cannot
-                    ' be loaded.
+                    ' be loaded, and the next poll tries it again.
                     If fnGetSystemSetting() = False Then
                         Me.EventLog1.WriteEntry("Err_SystemOpen:" & __DB_Error, EventLogEntryType.Error)
+                        _timerCheckWindowsLogIn.Enabled = True
                         Exit Sub
                     End If
                     ' Armed before the SystemName check, so the trial check runs even when setup
@@ -480,7 +484,9 @@ DBFail:
                 _timerCheckTrialOver.Enabled = True
             Else
                 ' Once the trial is not expired, this timer stays off until the login handler's
-                ' setup pass arms it again, and the login timer is switched back on.
+                ' setup pass arms it again, and the login and (after a stop) user-schedule timers
+                ' are switched back on.
+                If _bIsShowTrialOver = True Then _timerWorkUserID.Enabled = True
                 _bIsShowTrialOver = False
                 _timerCheckTrialOver.Enabled = False
                 If _timerCheckWindowsLogIn.Enabled = False Then
@@ -488,7 +494,8 @@ DBFail:
                 End If
             End If
         Catch ex As Exception
-
+            Me.EventLog1.WriteEntry("Err_timerCheckTrialOver_Elapsed:" & ex.Message, EventLogEntryType.Error)
+            _timerCheckTrialOver.Enabled = True
         End Try
     End Sub
     ''' <summary>
@@ -567,6 +574,7 @@ DBFail:
                                             If fnGetSystemSetting() = False Then
                                                 __DB_Error = "重新取得系統設定失敗！"
                                                 Me.EventLog1.WriteEntry("Err_SystemOpen:" & __DB_Error, EventLogEntryType.Error)
+                                                _timerWorkUserID.Enabled = True
                                                 Exit Sub
                                             End If
                                         End If
@@ -607,7 +615,7 @@ DBFail:
                                                 _timerShutDown.Enabled = False
                                             Else
                                                 If _timerShutDown.Enabled = False Then
-                                                    OpenMsgBox("MyGoPa提示訊息|您今天的時間已經使用完畢，電腦將在 " & __DB_SelSetting.ShowMsgTime & " 分鐘後自動關機")
+                                                    OpenMsgBox("MyGoPa提示訊息|您今天的時間已經使用完畢，電腦將在 1 分鐘後自動關機")
                                                     fnUpdateScheduleControlmUserID(-1)
                                                     If __DB_SelSetting.ShowMsgTime > 0 Then
                                                         _timerShutDown.Interval = __DB_SelSetting.ShowMsgTime * 60000
@@ -622,7 +630,7 @@ DBFail:
                                     Else
                                         ' Outside allowed hours the warning and countdown start
                                         ' right away, without the Enabled check used above.
-                                        OpenMsgBox("MyGoPa提示訊息|目前時間為非開放使用時間，電腦將在 " & __DB_SelSetting.ShowMsgTime & " 分鐘後自動關機")
+                                        OpenMsgBox("MyGoPa提示訊息|目前時間為非開放使用時間，電腦將在 " & If(__DB_SelSetting.ShowMsgTime > 0, __DB_SelSetting.ShowMsgTime, 1) & " 分鐘後自動關機")
                                         fnUpdateScheduleControlmUserID(-1)
                                         If __DB_SelSetting.ShowMsgTime > 0 Then
                                             _timerShutDown.Interval = __DB_SelSetting.ShowMsgTime * 60000
@@ -812,9 +820,10 @@ ExitWorkUserID:
     ''' or when loading fails.
     ''' </summary>
     Function fnCompareImage(ByVal sBefore As String, ByVal sAfter As String) As Boolean
+        Dim bmpBefore As Bitmap = Nothing, bmpAfter As Bitmap = Nothing
         Try
-            Dim bmpBefore As Bitmap = CType(Image.FromFile(sBefore), Bitmap)
-            Dim bmpAfter As Bitmap = CType(Image.FromFile(sAfter), Bitmap)
+            bmpBefore = CType(Image.FromFile(sBefore), Bitmap)
+            bmpAfter = CType(Image.FromFile(sAfter), Bitmap)
             Dim MinWidth As Integer = Math.Min(bmpBefore.Width, bmpAfter.Width)
             Dim MinHeight As Integer = Math.Min(bmpBefore.Height, bmpAfter.Height)
             Dim w As Integer = 0
@@ -855,6 +864,9 @@ ExitWorkUserID:
         Catch ex As Exception
             Me.EventLog1.WriteEntry("Err_fnCompareImage:" & ex.Message, EventLogEntryType.Error)
             Return False
+        Finally
+            If Not bmpBefore Is Nothing Then bmpBefore.Dispose()
+            If Not bmpAfter Is Nothing Then bmpAfter.Dispose()
         End Try
     End Function
     ''' <summary>
@@ -929,10 +941,10 @@ ExitWorkUserID:
             Dim sMsg As String = "MyGoPa提示訊息|電腦將在1分後自動關機" & vbCrLf & "請結束相關開啟程式，以防止資料遺失！"
             OpenMsgBox(sMsg)
             fnUpdateScheduleControlmUserID(-1)
-            ' Setting Interval on a running System.Timers.Timer restarts its count, so an active
-            ' countdown becomes a fresh minute.
-            _timerShutDown.Interval = 60000
+            ' Setting Interval on a running System.Timers.Timer restarts its count, so it is set
+            ' only when no countdown is running; an active countdown keeps its announced time.
             If _timerShutDown.Enabled = False Then
+                _timerShutDown.Interval = 60000
                 _timerShutDown.Enabled = True
             End If
         Catch ex As Exception
@@ -959,6 +971,8 @@ ExitWorkUserID:
                     sLogInUser = ""
                 End If
             Next
+            queryCollection.Dispose()
+            query.Dispose()
             Return sLogInUser
         Catch ex As Exception
             Me.EventLog1.WriteEntry("Err_fnCheckSystemLogInUser::" & ex.Message, EventLogEntryType.Error)

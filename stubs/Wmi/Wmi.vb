@@ -5,6 +5,7 @@
 ' unset or empty (nobody at the console). Other classes give an empty collection.
 
 Public Class ManagementObjectSearcher
+    Inherits System.ComponentModel.Component
     Private ReadOnly _sQuery As String
 
     Public Sub New(ByVal sQuery As String)
@@ -25,6 +26,11 @@ End Class
 
 Public Class ManagementObjectCollection
     Inherits List(Of ManagementObject)
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Clear()
+    End Sub
 End Class
 
 Public Class ManagementObject

@@ -96,8 +96,10 @@ Module ServiceTests
             service = NewService("")
             __sDBFile &= ".missing"
             Elapse(service, "_timerCheckWindowsLogIn")
+            bArmed = TimerOf(service, "_timerCheckWindowsLogIn").Enabled
             StopTimers(service)
             Check(EventLogText().Contains("DB File Not Found(" & __sDBFile & ")"), "missing database logged")
+            Check(bArmed, "login polling goes on after the missing database")
         Finally
             EndMonitors()
         End Try
@@ -114,6 +116,14 @@ Module ServiceTests
         Check(Not bLoginWatch, "monitoring stopped")
         Dim sWarning As String = "MyGaPa版本逾期使用，停止服務的相關監控功能。"
         Check(EventLogText().Split(New String() {sWarning}, StringSplitOptions.None).Length = 2, "warning logged once")
+
+        Exec("UPDATE WMSystemSetting SET cSettingValue='0' WHERE cSettingName='IsTrialOverDay'")
+        Elapse(service, "_timerCheckTrialOver")
+        Elapse(service, "_timerCheckTrialOver")
+        bLoginWatch = TimerOf(service, "_timerCheckWindowsLogIn").Enabled
+        Dim bSchedule As Boolean = TimerOf(service, "_timerWorkUserID").Enabled
+        StopTimers(service)
+        Check(bLoginWatch And bSchedule, "valid again: login and schedule timers resume")
     End Sub
 
     Sub ScheduleEnforcement()
@@ -130,9 +140,12 @@ Module ServiceTests
         Exec("UPDATE WMScheduleDefine SET " & sNoHours.Replace("=0", "=1") & ";UPDATE WMUsers SET mUseOfTime=200 WHERE mNo=2;UPDATE WMScheduleControl SET mUserId=2")
         Elapse(service, "_timerWorkUserID")
         bCountdown = shutDown.Enabled
+        GetType(SVWinMonitor).GetMethod("ThreadShutDownMsg", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(service, Nothing)
+        Dim bKept As Boolean = shutDown.Enabled And shutDown.Interval = 300000
         StopTimers(service)
         Check(MessageShown("MyGoPa提示訊息|您今天的時間已經使用完畢，電腦將在5分鐘後自動關機"), "allowance used message")
         Check(ControlRow().StartsWith("-1,") And bCountdown, "allowance used: -1 and countdown")
+        Check(bKept, "the one-minute warning keeps the announced 5 minute countdown")
 
         Exec("UPDATE WMScheduleControl SET mUserId=1")
         shutDown.Enabled = True
@@ -154,6 +167,12 @@ Module ServiceTests
         Dim bWarning As Boolean = TimerOf(service, "_timerShutDownMsg").Enabled
         StopTimers(service)
         Check(bWarning, "negative id starts the one-minute warning")
+
+        Exec("UPDATE WMScheduleControl SET mUserId=2;DROP TABLE WMSystemSetting")
+        Elapse(service, "_timerWorkUserID")
+        Dim bSchedule As Boolean = TimerOf(service, "_timerWorkUserID").Enabled
+        StopTimers(service)
+        Check(EventLogText().Contains("重新取得系統設定失敗！") And bSchedule, "failed settings reload: schedule timer goes on")
     End Sub
 
     Sub LivenessWatch()
