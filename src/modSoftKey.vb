@@ -628,11 +628,11 @@ Module modSoftKey
             Dim tmp As Boolean
             tmp = HidD_GetFeature(hDevice, iReport(0), Capabilities.FeatureReportByteLength)
             If tmp Then
-                ' The first out_len bytes, starting at index 0, go to the caller, so callers find
-                ' their status or version byte at index 0 and any data after it. array_out is left
-                ' unchanged when the read fails.
+                ' The first out_len bytes after the report ID at index 0 go to the caller, so
+                ' callers find their status or version byte at index 0 and any data after it.
+                ' array_out is left unchanged when the read fails.
                 For i = 0 To out_len - 1
-                    array_out(i) = iReport(i)
+                    array_out(i) = iReport(i + 1)
 
                 Next i
             End If
@@ -735,9 +735,9 @@ Module modSoftKey
                     Exit Do
                 End If
                 Dim DeviceInterfaceDetailData As SP_DEVICE_INTERFACE_DETAIL_DATA
-                DeviceInterfaceDetailData.cbSize = 5 'for win95 get it from win98 5+249/251 for win2000/XP 6+248/250
                 DeviceInterfaceDetailData.cbSize = 0
                 DeviceInterfaceDetailData.DevicePath = ""
+                DeviceInterfaceDetailData.cbSize = 5 'for win95 get it from win98 5+249/251 for win2000/XP 6+248/250
 
                 ' A failed detail query abandons the whole search and returns False instead of
                 ' skipping that interface.
@@ -817,6 +817,7 @@ Module modSoftKey
 
 
         For i = start To 256
+            count = 0
             ret = isfindmydevice(i, count, sb)
             If (ret = False) Then
                 NT_FindPort_2 = -92
@@ -1084,7 +1085,7 @@ Module modSoftKey
             Exit Function
         End If
         ' 检查读取数据是否超过地址空间
-        If ((nlen + address) > MAX_LEN) Then
+        If ((nlen + address - 1) > MAX_LEN) Then
             Y_Read = -88
             Exit Function
         End If
