@@ -180,7 +180,7 @@ Public Class SVWinMonitor
             __sProgramData = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\MGP"
             __sProcessName = "WinSysMonitor.exe"
             __sDBFile = __sProgramData & "\MGPMonitor.db3"
-            __sImageSnapForder = __sProgramData
+            __sImageSnapFolder = __sProgramData
             ' Handed to __SQLite.DBConnect together with __sDBFile when the login handler opens
             ' the database.
             __sDBPassword = "<DB_PASSWORD>"
@@ -220,7 +220,7 @@ Public Class SVWinMonitor
     ''' returns False with its reason in __App_Error. Exceptions are caught too, so callers always
     ''' get a Boolean.
     ''' </summary>
-    Friend Shared Function CreateProcess(ByVal app As String, ByVal path As String, ByVal sCommon As String, Optional ByVal bHideWindow As Boolean = False) As Boolean
+    Friend Shared Function CreateProcess(ByVal app As String, ByVal path As String, ByVal sCommandLine As String, Optional ByVal bHideWindow As Boolean = False) As Boolean
         ' Get process token
         Dim primaryToken As IntPtr = WindowsIdentity.GetCurrent.Token
         Dim hUserTokenDup As IntPtr = IntPtr.Zero
@@ -277,7 +277,7 @@ Public Class SVWinMonitor
             ' With arguments, the leading space leaves the program-name token empty, so the rest
             ' reaches the program as its arguments; for example cmd.exe gets "/c shutdown -s -f -t
             ' 0".
-            If sCommon = "" Then
+            If sCommandLine = "" Then
                 success = CreateProcessAsUserA(hUserTokenDup, _
                                         path & "\" & app, _
                                         String.Empty, _
@@ -292,7 +292,7 @@ Public Class SVWinMonitor
             Else
                 success = CreateProcessAsUserA(hUserTokenDup, _
                                         path & "\" & app, _
-                                        " " & sCommon, _
+                                        " " & sCommandLine, _
                                         sa, _
                                         sa, _
                                         False, _
@@ -518,7 +518,7 @@ DBFail:
                 Exit Sub
             End If
             If __DB_ScheduleControl.mUserId > 1 Then
-                Dim iHour As Short
+                Dim iUser As Short
                 Dim iWeekDayID As Byte
                 Dim i As Short
                 ' System mode 0 or the sleeping flag pauses enforcement. __bIsSystemStop is
@@ -545,12 +545,12 @@ DBFail:
                 End If
                 ' Stops a queued negative-id warning while a scheduled user is being evaluated.
                 _timerShutDownMsg.Enabled = False
-                ' iHour here indexes __DB_Users, not an hour. The matching user's UseType decides
-                ' whether the schedule applies; UseType 1 or lower cancels any countdown.
-                For iHour = 0 To __DB_Users.Length - 1
-                    If __DB_Users(iHour).UserNo = __DB_ScheduleControl.mUserId Then
-                        If __DB_Users(iHour).UseType > 1 Then
-                            If fnGetScheduleDefine(__DB_Users(iHour).ScheduleNo) = False Then
+                ' The matching user's UseType decides whether the schedule applies; UseType 1 or
+                ' lower cancels any countdown.
+                For iUser = 0 To __DB_Users.Length - 1
+                    If __DB_Users(iUser).UserNo = __DB_ScheduleControl.mUserId Then
+                        If __DB_Users(iUser).UseType > 1 Then
+                            If fnGetScheduleDefine(__DB_Users(iUser).ScheduleNo) = False Then
                                 Me.EventLog1.WriteEntry("t取得fnGetScheduleDefine失敗:" & __DB_Error, EventLogEntryType.Warning)
                                 _timerWorkUserID.Enabled = True
                                 Exit Sub
@@ -584,7 +584,7 @@ DBFail:
                                         ' < 120 (no action); 115 gives 120, so the 5-minute
                                         ' warning shows and the timer is set to 300000 ms.
                                         If __DB_SelSetting.ShowMsgTime > 0 Then
-                                            If __DB_Users(iHour).UseOfTime + __DB_SelSetting.ShowMsgTime < __DB_ScheduleDefine(iWeekDayID - 1).iUseTime Then
+                                            If __DB_Users(iUser).UseOfTime + __DB_SelSetting.ShowMsgTime < __DB_ScheduleDefine(iWeekDayID - 1).iUseTime Then
                                                 ' Also cancels a countdown already running, for
                                                 ' example after the allowance was raised in the
                                                 ' database.
@@ -611,7 +611,7 @@ DBFail:
                                             ' Without a lead time, the countdown starts when
                                             ' UseOfTime reaches the allowance, and the interval
                                             ' falls back to one minute.
-                                            If __DB_Users(iHour).UseOfTime < __DB_ScheduleDefine(iWeekDayID - 1).iUseTime Then
+                                            If __DB_Users(iUser).UseOfTime < __DB_ScheduleDefine(iWeekDayID - 1).iUseTime Then
                                                 _timerShutDown.Enabled = False
                                             Else
                                                 If _timerShutDown.Enabled = False Then
@@ -736,7 +736,6 @@ ExitWorkUserID:
             Else
                 ' A finished thread cannot be started again, so a new one is created.
                 If _threadShutDownMsg.ThreadState = Threading.ThreadState.Stopped Then
-                    _threadShutDownMsg = Nothing
                     _threadShutDownMsg = New Threading.Thread(AddressOf ThreadShutDownMsg)
                     _threadShutDownMsg.Start()
                 Else
@@ -826,34 +825,21 @@ ExitWorkUserID:
             bmpAfter = CType(Image.FromFile(sAfter), Bitmap)
             Dim MinWidth As Integer = Math.Min(bmpBefore.Width, bmpAfter.Width)
             Dim MinHeight As Integer = Math.Min(bmpBefore.Height, bmpAfter.Height)
-            Dim w As Integer = 0
-            Dim h As Integer = 0
-            Dim r As Integer = 0
-            Dim g As Integer = 0
-            Dim b As Integer = 0
-            Dim xr As Integer = 0
-            Dim xg As Integer = 0
-            Dim xb As Integer = 0
-            Dim yr As Integer = 0
-            Dim yg As Integer = 0
-            Dim yb As Integer = 0
             Dim i As Integer
-            Dim step1 As Long = 0, step2 As Long = 0
+            Dim diffCount As Long = 0, sameCount As Long = 0
             Dim resultpoint As Double
-            Dim colork1 As Color = Color.White
-            Dim colork2 As Color = Color.Blue
             For i = 0 To MinWidth - 1
                 For j As Integer = 0 To MinHeight - 1
                     If bmpBefore.GetPixel(i, j).Equals(bmpAfter.GetPixel(i, j)) Then
-                        step2 = step2 + 1
+                        sameCount = sameCount + 1
                     Else
-                        step1 = step1 + 1
+                        diffCount = diffCount + 1
                     End If
                 Next
             Next
-            ' step1 counts differing pixels and step2 equal ones. Example: a 1000x1000 overlap
-            ' with 50000 differences gives 5 and fails; 30000 differences gives 3 and passes.
-            resultpoint = (step1 * 100) / (step2 + step1)
+            ' Example: a 1000x1000 overlap with 50000 differences gives 5 and fails; 30000
+            ' differences gives 3 and passes.
+            resultpoint = (diffCount * 100) / (sameCount + diffCount)
             If ((Math.Abs(bmpBefore.Width - bmpAfter.Width) > 6) Or (Math.Abs(bmpBefore.Height - bmpAfter.Height) > 6)) Then
                 Return False
             End If
@@ -875,8 +861,6 @@ ExitWorkUserID:
     ''' </summary>
     Friend Function fnRunCheckProcessByName(ByVal sProcessName As String) As Boolean
         Try
-            Dim iCount As Short = 0
-            iCount = iCount + 1
             Dim pro() As Process = Process.GetProcessesByName(sProcessName)
             If pro.Length > 0 Then
                 Return True
@@ -964,7 +948,6 @@ ExitWorkUserID:
             Dim queryCollection As Management.ManagementObjectCollection = query.Get()
             Dim m As ManagementObject
             For Each m In queryCollection
-                sLogInUser = m("UserName")
                 If Not m("UserName") Is Nothing Then
                     sLogInUser = m("UserName")
                 Else

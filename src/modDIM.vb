@@ -116,7 +116,7 @@ Module modDIM
     Friend __App_Error As String
 
     Friend __bIsSystemStop As Boolean
-    Friend __sImageSnapForder As String
+    Friend __sImageSnapFolder As String
     Friend __DB_Users() As stuUsers
     Friend __DB_Schedules() As stuSchedules
     Friend __DB_ScheduleControl As stuScheduleControl

@@ -188,8 +188,6 @@ Module modFunction
         Try
             EventLog1.WriteEntry(sLog, iType)
         Catch ex As Exception
-        Finally
-
         End Try
     End Sub
     ''' <summary>
@@ -357,7 +355,7 @@ Module modFunction
                 For i = 0 To __DB_Setting.Length - 1
                     Select Case __DB_Setting(i).sName.ToLower
                         Case "systemname"
-                            __DB_SelSetting.SystemName = __DB_Setting(i).sValue.ToString()
+                            __DB_SelSetting.SystemName = __DB_Setting(i).sValue
                         Case "maxuser"
                             __DB_SelSetting.MaxUser = __DB_Setting(i).sValue
                         Case "maxschedule"
@@ -406,9 +404,9 @@ Module modFunction
     ''' </summary>
     Friend Function fnISProcessRunByName(ByVal sProcessName As String) As Boolean
         Try
-            Dim iProc() As Process = Process.GetProcessesByName(sProcessName)
-            Addlog("ProcessByNameLength=" & iProc.Length, EventLogEntryType.Information)
-            If (iProc.Length > 0) Then
+            Dim pro() As Process = Process.GetProcessesByName(sProcessName)
+            Addlog("ProcessByNameLength=" & pro.Length, EventLogEntryType.Information)
+            If (pro.Length > 0) Then
                 Return True
             Else
                 Return False
