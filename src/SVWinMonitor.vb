@@ -424,7 +424,7 @@ DBFail:
                         __bIsDBOpen = True
                     End If
                     ' Failure here is only logged as information and setup continues.
-                    If fnIniScheduleControl(0, 1) = False Then
+                    If fnIniScheduleControl(__enuLogInType.NotLogIn, 1) = False Then
                         Me.EventLog1.WriteEntry(__DB_Error, EventLogEntryType.Information)
                     End If
                     ' Later handlers read ShowMsgTime, ShutdownType, RegisterType and
@@ -524,7 +524,7 @@ DBFail:
                 ' System mode 0 or the sleeping flag pauses enforcement. __bIsSystemStop is
                 ' recorded so the first active pass afterwards reloads settings and is treated
                 ' like a user change.
-                If __DB_ScheduleControl.mSystemMode = 0 Or __DB_ScheduleControl.mIsSystemSleeping = 1 Then
+                If __DB_ScheduleControl.mSystemMode = __enuSystemMode.StopMode Or __DB_ScheduleControl.mIsSystemSleeping = __enuPowerSleeping.Sleeped Then
                     If __bIsSystemStop = False Then
                         __bIsSystemStop = True
                     End If
@@ -598,7 +598,7 @@ DBFail:
                                                     ' row reads -1. Once fnGetScheduleControl returns
                                                     ' that value, later passes take the negative-id
                                                     ' branch instead of this one.
-                                                    fnUpdateScheduleControlmUserID(-1)
+                                                    fnUpdateScheduleControlmUserID(__enuLogInType.ShutDown)
                                                     If __DB_SelSetting.ShowMsgTime > 0 Then
                                                         _timerShutDown.Interval = __DB_SelSetting.ShowMsgTime * 60000
                                                     Else
@@ -616,7 +616,7 @@ DBFail:
                                             Else
                                                 If _timerShutDown.Enabled = False Then
                                                     OpenMsgBox("MyGoPa提示訊息|您今天的時間已經使用完畢，電腦將在 1 分鐘後自動關機")
-                                                    fnUpdateScheduleControlmUserID(-1)
+                                                    fnUpdateScheduleControlmUserID(__enuLogInType.ShutDown)
                                                     If __DB_SelSetting.ShowMsgTime > 0 Then
                                                         _timerShutDown.Interval = __DB_SelSetting.ShowMsgTime * 60000
                                                     Else
@@ -631,7 +631,7 @@ DBFail:
                                         ' Outside allowed hours the warning and countdown start
                                         ' right away, without the Enabled check used above.
                                         OpenMsgBox("MyGoPa提示訊息|目前時間為非開放使用時間，電腦將在 " & If(__DB_SelSetting.ShowMsgTime > 0, __DB_SelSetting.ShowMsgTime, 1) & " 分鐘後自動關機")
-                                        fnUpdateScheduleControlmUserID(-1)
+                                        fnUpdateScheduleControlmUserID(__enuLogInType.ShutDown)
                                         If __DB_SelSetting.ShowMsgTime > 0 Then
                                             _timerShutDown.Interval = __DB_SelSetting.ShowMsgTime * 60000
                                         Else
@@ -650,14 +650,14 @@ DBFail:
                         Exit For
                     End If
                 Next
-            ElseIf __DB_ScheduleControl.mUserId = 1 Then
+            ElseIf __DB_ScheduleControl.mUserId = __enuLogInType.ManagerLogIn Then
                 __dOldLogInTime = Now()
                 If __iOldUserId <> __DB_ScheduleControl.mUserId Then
                     _timerShutDownMsg.Enabled = False
                     _timerShutDown.Enabled = False
                     __iOldUserId = __DB_ScheduleControl.mUserId
                 End If
-            ElseIf __DB_ScheduleControl.mUserId = 0 Then
+            ElseIf __DB_ScheduleControl.mUserId = __enuLogInType.NotLogIn Then
                 ' The grace period applies only when the first user row has a password; with an
                 ' empty one, id 0 is left alone.
                 If __DB_Users(0).PassWord <> "" Then
@@ -669,7 +669,7 @@ DBFail:
                     Call fnGetScheduleControl()
                     If __DB_ScheduleControl.mIsLogInFormShow = 0 Then
                         OpenMsgBox("MyGoPa提示訊息|在限定時間內未成功登入，電腦將在1分鐘後自動關機")
-                        fnUpdateScheduleControlmUserID(-1)
+                        fnUpdateScheduleControlmUserID(__enuLogInType.ShutDown)
                         _timerShutDown.Interval = 60000
                         _timerShutDown.Enabled = True
                         _timerWorkUserID.Enabled = True
@@ -707,9 +707,9 @@ ExitWorkUserID:
                 If _timerShutDown.Enabled = False Then
                     ' Uses the sleeping flag from the last control row read by the user-schedule
                     ' handler; it is not re-read here.
-                    If __DB_ScheduleControl.mIsSystemSleeping = 0 Then
+                    If __DB_ScheduleControl.mIsSystemSleeping = __enuPowerSleeping.NonSleeping Then
                         OpenMsgBox("WinMonitor提示訊息|監控系統遭強制關閉，電腦將自動關機。")
-                        fnUpdateScheduleControlmUserID(-1)
+                        fnUpdateScheduleControlmUserID(__enuLogInType.ShutDown)
                         ' Setting -1 and login-form flag 0 meets exactly the condition the
                         ' shutdown handler needs, so the 4 s countdown ends in WinShutDownNow.
                         fnUpdateScheduleControlFormShowType(0)
@@ -753,7 +753,7 @@ ExitWorkUserID:
             ' or the login form is shown. In that case it polls every 10 s, and if the row cannot
             ' be read it shuts down anyway.
             If fnGetScheduleControl() = True Then
-                If __DB_ScheduleControl.mUserId = -1 And __DB_ScheduleControl.mIsLogInFormShow = 0 Then
+                If __DB_ScheduleControl.mUserId = __enuLogInType.ShutDown And __DB_ScheduleControl.mIsLogInFormShow = 0 Then
                     WinShutDownNow()
                 Else
                     _timerShutDown.Interval = 10000
@@ -924,7 +924,7 @@ ExitWorkUserID:
         Try
             Dim sMsg As String = "MyGoPa提示訊息|電腦將在1分後自動關機" & vbCrLf & "請結束相關開啟程式，以防止資料遺失！"
             OpenMsgBox(sMsg)
-            fnUpdateScheduleControlmUserID(-1)
+            fnUpdateScheduleControlmUserID(__enuLogInType.ShutDown)
             ' Setting Interval on a running System.Timers.Timer restarts its count, so it is set
             ' only when no countdown is running; an active countdown keeps its announced time.
             If _timerShutDown.Enabled = False Then
